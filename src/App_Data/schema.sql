@@ -1,0 +1,26 @@
+-- The radiology dashboard's tables (PostgreSQL), loaded by deploy/start.sh into the database cas.
+CREATE TABLE USERGROUPS (USERCODE varchar(20) NOT NULL, HOCODE varchar(20) NOT NULL, GRP_KEY varchar(20) NOT NULL);
+
+CREATE TABLE DASHBOARDCATALOG (DBC_CODE serial PRIMARY KEY, DBC_UNIQUEID varchar(50) NOT NULL, DBC_DISPLAYNAME varchar(100) NOT NULL,
+    DBC_DASHBOARDNOTE varchar(200) NOT NULL DEFAULT '', DBC_MODULE varchar(10) NOT NULL);
+
+CREATE TABLE DASHBOARD (DB_CODE serial PRIMARY KEY, GRP_KEY varchar(20) NOT NULL, DBC_CODE integer NOT NULL REFERENCES DASHBOARDCATALOG,
+    GRAPHTYPE varchar(30) NOT NULL, GRAPHDIMENSION varchar(10) NOT NULL DEFAULT '', DB_ORDER integer NOT NULL DEFAULT 0);
+
+CREATE TABLE EQUIPMENTTYPE (EQ_TYPE_CODE varchar(20) PRIMARY KEY, EQ_TYPE varchar(100) NOT NULL, EQ_TYPEALIAS varchar(20) NOT NULL, EQ_DEPT varchar(1) NOT NULL);
+
+CREATE TABLE EQUIPMENT (EQ_CODE varchar(20) PRIMARY KEY, EQ_NAME varchar(100) NOT NULL, EQALIAS varchar(20) NOT NULL,
+    EQ_TYPE_CODE varchar(20) NOT NULL REFERENCES EQUIPMENTTYPE, HOCODE varchar(20) NOT NULL);
+
+CREATE TABLE DOCTOR (DOC_CODE varchar(20) PRIMARY KEY, DOC_NAME varchar(100) NOT NULL);
+
+CREATE TABLE PROCEDURES (PD_CODE varchar(20) PRIMARY KEY, PRONAME varchar(100) NOT NULL, PD_ALIAS varchar(20) NOT NULL);
+
+CREATE TABLE RADORDER (ORD_CODE serial PRIMARY KEY, HOCODE varchar(20) NOT NULL, ORD_DATE date NOT NULL, EQ_CODE varchar(20) NOT NULL REFERENCES EQUIPMENT,
+    PD_CODE varchar(20) NOT NULL REFERENCES PROCEDURES, DOC_CODE varchar(20) NOT NULL REFERENCES DOCTOR, ORD_COST numeric(12, 2) NOT NULL DEFAULT 0);
+
+INSERT INTO DASHBOARDCATALOG (DBC_UNIQUEID, DBC_DISPLAYNAME, DBC_DASHBOARDNOTE, DBC_MODULE) VALUES
+    ('MachinewiseChart', 'Machine wise orders', 'Orders per machine', 'RD'),
+    ('CatwiseTest', 'Category wise orders', 'Orders per machine type', 'RD'),
+    ('TopRadiologists', 'Top 5 radiologists', 'Radiologists with the most orders', 'RD'),
+    ('TopOrdertest', 'Top 5 procedures', 'Procedures with the most orders', 'RD');
