@@ -8,7 +8,7 @@ root=$(pwd)
 mkdir -p .run
 
 need=()
-for package in mono-devel mono-fastcgi-server4 libmono-system-web-extensions4.0-cil nginx-light postgresql curl ${EXTRA_PACKAGES:-}; do
+for package in mono-devel mono-fastcgi-server4 libmono-system-web-extensions4.0-cil nginx-light postgresql curl; do
     dpkg -s "$package" >/dev/null 2>&1 || need+=("$package")
 done
 if [ ${#need[@]} -gt 0 ]; then

@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
-# Starts the site as deploy/start.sh does, runs the VB tests in tests/ against it, stops what it
-# started and exits with the tests' status.
+# Installs Chromium for the browser test, starts the site as deploy/start.sh does, runs the VB tests
+# in tests/ against it, stops what it started and exits with the tests' status.
 set -uo pipefail
 cd "$(dirname "$0")/.."
 stop() {
@@ -11,5 +11,6 @@ stop() {
     exit $status
 }
 trap stop EXIT
+dpkg -s chromium >/dev/null 2>&1 || { apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y chromium; } || exit 1
 bash deploy/start.sh || exit 1
 dotnet test tests/Tests.vbproj

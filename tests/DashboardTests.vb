@@ -140,4 +140,20 @@ Public Class DashboardTests
         Assert.Equal("1 1 1 Pos0%", Figures(html, s.Ho & " D"))
     End Sub
 
+    <Fact>
+    Public Sub TheBrowserDrawsEachChartAndRedrawsItWhenAPickerChanges()
+        Dim s As New Site
+        s.Charts("MachinewiseChart", "CatwiseTest", "TopRadiologists", "TopOrdertest")
+        s.Machine("CT1", "CT") : s.Machine("MR1", "MR")
+        s.Orders(2, 0, "CT1", 1500) : s.Orders(1, 0, "MR1", 4000)
+        Using b As New Browser(Site.Url & "/Login.aspx?UserCode=user&HoCode=" & s.Ho)
+            Assert.True(b.WaitFor("['MachinewiseChart', 'CatwiseTest', 'TopRadiologists', 'TopOrdertest'].every(function (id) { return document.querySelector('#div' + id + ' svg'); })"))
+            Assert.True(b.WaitFor("document.querySelector('#divMachinewiseChart text') != null"))
+            Assert.DoesNotContain("Rs.", b.Eval("document.getElementById('divMachinewiseChart').textContent"))
+            Assert.Equal("""Dashboards""", b.Eval("document.querySelector('#RadiologyMenu a.active').textContent"))
+            b.Eval("var c = document.getElementById('cmbcMachinewiseChart'); c.value = 'Cost'; c.dispatchEvent(new Event('change', { bubbles: true }));")
+            Assert.True(b.WaitFor("document.getElementById('divMachinewiseChart').textContent.indexOf('Rs.') >= 0"))
+        End Using
+    End Sub
+
 End Class
