@@ -29,8 +29,20 @@ Partial Class Radiology_Dashboards
             If Not IsNothing(grps) AndAlso grps.Rows.Count > 0 Then
                 DrawDashboard(grps.Rows.Item(0)("GRP_KEY"), "RD", nDashPgCount)
             End If
+            hidCurpage.Value = CStr(nDashPgCount)
         End If
         DrawDashboard_Right()
+    End Sub
+
+    ''' <summary>
+    ''' Next and Prev draw the next or the previous page of the user's first group's charts. The page
+    ''' number is kept in hidCurpage.
+    ''' </summary>
+    Protected Sub btnPaging_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnNext.ServerClick, btnPrev.ServerClick
+        nDashPgCount = CInt(hidCurpage.Value) + CInt(IIf(sender Is btnNext, 1, -1))
+        hidCurpage.Value = CStr(nDashPgCount)
+        Dim grps As DataTable = New LabResultBLL().GetGroupCodeForUser(CType(Session("UserCode"), String), CType(Session("HoCode"), String))
+        DrawDashboard(grps.Rows.Item(0)("GRP_KEY"), "RD", nDashPgCount)
     End Sub
 
     ''' <summary>

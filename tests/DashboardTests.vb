@@ -156,4 +156,39 @@ Public Class DashboardTests
         End Using
     End Sub
 
+    ''' <summary>Posts the page's form back as a click on the button does.</summary>
+    Private Shared Function PostBack(ByVal s As Site, ByVal html As String, ByVal button As String) As String
+        Dim fields = (From input In Regex.Matches(html, "<input[^>]*type=""hidden""[^>]*>") Let name = Regex.Match(input.Value, "name=""([^""]*)""")
+                      Where name.Success AndAlso name.Groups(1).Value <> "__EVENTTARGET"
+                      Select New KeyValuePair(Of String, String)(name.Groups(1).Value, Net.WebUtility.HtmlDecode(Regex.Match(input.Value, "value=""([^""]*)""").Groups(1).Value))).ToList()
+        fields.Add(New KeyValuePair(Of String, String)("__EVENTTARGET", "ctl00$ContentPlaceHolder1$" & button))
+        Return s.Client.PostAsync(Site.Dashboard, New FormUrlEncodedContent(fields)).Result.Content.ReadAsStringAsync().Result
+    End Function
+
+    Private Shared Function Boxes(ByVal html As String) As String
+        Return String.Join(" ", From m In Regex.Matches(html, "class='DashBoardDiv' id='div(\w+)'") Select m.Groups(1).Value)
+    End Function
+
+    <Fact>
+    Public Sub NextAndPrevPageThroughMoreThanSixCharts()
+        Dim s As New Site
+        For i = 1 To 4
+            s.Sql("INSERT INTO DASHBOARDCATALOG (DBC_UNIQUEID, DBC_DISPLAYNAME, DBC_MODULE) VALUES ($1, 'Other', 'RD')", "X" & i & s.Ho)
+        Next
+        s.Charts("MachinewiseChart", "CatwiseTest", "TopRadiologists", "TopOrdertest", "X1" & s.Ho, "X2" & s.Ho, "X3" & s.Ho, "X4" & s.Ho)
+        Dim first = s.SignIn()
+        Dim six = String.Format("MachinewiseChart CatwiseTest TopRadiologists TopOrdertest X1{0} X2{0}", s.Ho)
+        Assert.Equal(six, Boxes(first))
+        Assert.Contains("id=""ctl00_ContentPlaceHolder1_divButtons"" class=""DivButtonClass"">", first)
+        Assert.Contains("btnNext", first)
+        Assert.DoesNotContain("btnPrev", first)
+        Dim second = PostBack(s, first, "btnNext")
+        Assert.Equal(String.Format("X3{0} X4{0}", s.Ho), Boxes(second))
+        Assert.Contains("btnPrev", second)
+        Assert.DoesNotContain("btnNext", second)
+        Dim back = PostBack(s, second, "btnPrev")
+        Assert.Equal(six, Boxes(back))
+        Assert.Equal("LoadMachinewiseChart();LoadCatwiseTest();LoadTopRadiologists();LoadTopOrders();", Loaders(back))
+    End Sub
+
 End Class
