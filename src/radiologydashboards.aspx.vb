@@ -181,9 +181,9 @@ Partial Class Radiology_Dashboards
             For Each drow In tbl.Rows
 
 
-                ' Values are written into single-quoted XML attributes exactly as stored, apart
-                ' from trimming.
-                _sb.Append("<set name='" & drow("EQALIAS").ToString.Trim & "'  value='" & drow("TESTCNT").ToString.Trim & "' toolText='" & drow("EQ_NAME").ToString.Trim & "' showName='0' />")
+                ' Values are written into single-quoted XML attributes as stored, trimmed, with the
+                ' names escaped.
+                _sb.Append("<set name='" & SecurityElement.Escape(drow("EQALIAS").ToString.Trim) & "'  value='" & drow("TESTCNT").ToString.Trim & "' toolText='" & SecurityElement.Escape(drow("EQ_NAME").ToString.Trim) & "' showName='0' />")
             Next
             _sb.Append("</graph>")
 
@@ -213,7 +213,7 @@ Partial Class Radiology_Dashboards
             For Each drow In tbl.Rows
 
 
-                _sb.Append("<set name='" & drow("EQALIAS").ToString.Trim & "'  value='" & drow("TESTCNT").ToString.Trim & "' toolText='" & drow("EQ_TYPE").ToString.Trim & "' showName='0' />")
+                _sb.Append("<set name='" & SecurityElement.Escape(drow("EQALIAS").ToString.Trim) & "'  value='" & drow("TESTCNT").ToString.Trim & "' toolText='" & SecurityElement.Escape(drow("EQ_TYPE").ToString.Trim) & "' showName='0' />")
             Next
             _sb.Append("</graph>")
 
@@ -248,7 +248,7 @@ Partial Class Radiology_Dashboards
             For Each drow In tbl.Rows
 
 
-                _sb.Append("<set name='" & drow("DOC_NAME").ToString.Trim & "'  value='" & drow("TESTCNT").ToString.Trim & "' toolText='" & drow("DOC_NAME").ToString.Trim & "' showName='0' />")
+                _sb.Append("<set name='" & SecurityElement.Escape(drow("DOC_NAME").ToString.Trim) & "'  value='" & drow("TESTCNT").ToString.Trim & "' toolText='" & SecurityElement.Escape(drow("DOC_NAME").ToString.Trim) & "' showName='0' />")
             Next
             _sb.Append("</graph>")
 
@@ -295,7 +295,7 @@ Partial Class Radiology_Dashboards
 
             For Each proname In _dtnew.Rows
 
-                _sb.Append("<dataset seriesName='" & proname("EQALIAS").ToString.Trim & "' toolText='" & proname("PRONAME").ToString.Trim & "'>")
+                _sb.Append("<dataset seriesName='" & SecurityElement.Escape(proname("EQALIAS").ToString.Trim) & "' toolText='" & SecurityElement.Escape(proname("PRONAME").ToString.Trim) & "'>")
 
                 Dim weekRow As DataRow
                 ' Each dataset walks the same period rows in the same order, so its values line up
@@ -309,10 +309,10 @@ Partial Class Radiology_Dashboards
                     If Not IsNothing(tbl) Then
                         ' Only the first row's CNT is used. A period with no rows plots as 0.
                         If tbl.Rows.Count > 0 Then
-                            _sb.Append("<set value='" & tbl.Rows(0)("CNT").ToString.Trim & "' toolText='" & proname("PRONAME").ToString.Trim & "' />")
+                            _sb.Append("<set value='" & tbl.Rows(0)("CNT").ToString.Trim & "' toolText='" & SecurityElement.Escape(proname("PRONAME").ToString.Trim) & "' />")
 
                         Else
-                            _sb.Append("<set value='0' toolText='" & proname("PRONAME").ToString.Trim & "' />")
+                            _sb.Append("<set value='0' toolText='" & SecurityElement.Escape(proname("PRONAME").ToString.Trim) & "' />")
                         End If
                     End If
 

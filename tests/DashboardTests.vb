@@ -3,13 +3,13 @@
 ''' </summary>
 Public Class DashboardTests
 
-    ''' <summary>The "name=value" of each set of chart XML, or "series:values" of each dataset.</summary>
+    ''' <summary>The "name=value" of each set of chart XML, or "series:values" of each dataset (it must parse).</summary>
     Private Shared Function Sets(ByVal xml As String) As String
-        If xml.Contains("<dataset") Then
-            Return String.Join("|", From d In Regex.Matches(xml, "seriesName='([^']*)'.*?</dataset>")
-                                    Select d.Groups(1).Value & ":" & String.Join(" ", From v In Regex.Matches(d.Value, "<set value='([^']*)'") Select v.Groups(1).Value))
+        Dim graph = XElement.Parse(xml)
+        If graph.<dataset>.Any() Then
+            Return String.Join("|", From d In graph.<dataset> Select d.@seriesName & ":" & String.Join(" ", From v In d.<set> Select v.@value))
         End If
-        Return String.Join(" ", From m In Regex.Matches(xml, "<set name='([^']*)'\s+value='([^']*)'") Select m.Groups(1).Value & "=" & m.Groups(2).Value)
+        Return String.Join(" ", From m In graph.<set> Select m.@name & "=" & m.@value)
     End Function
 
     ''' <summary>This week, today, last week and the change shown in the right panel's box with that header.</summary>
@@ -51,15 +51,15 @@ Public Class DashboardTests
     <Fact>
     Public Sub MachineWiseCountsOrSumsTheCostOfThisPeriodsOrders()
         Dim s As New Site
-        s.Machine("CT1", "CT") : s.Machine("MR1", "MR")
-        s.Orders(2, 0, "CT1", 150) : s.Orders(1, 0, "MR1", 1000) : s.Orders(4, 7, "CT1", 150)
+        s.Machine("CT1", "CT") : s.Machine("MR'1", "MR")
+        s.Orders(2, 0, "CT1", 150) : s.Orders(1, 0, "MR'1", 1000) : s.Orders(4, 7, "CT1", 150)
         s.SignIn()
         Dim count = s.Method("MachineWiseTestDashboard", "{""Type"":""W"",""CostCnt"":""Count""}")
-        Assert.Equal("CT1=2 MR1=1", Sets(count))
+        Assert.Equal("CT1=2 MR'1=1", Sets(count))
         Assert.Contains("toolText='" & s.Ho & " CT1'", count)
         Assert.DoesNotContain("Rs.", count)
         Dim cost = s.Method("MachineWiseTestDashboard", "{""Type"":""W"",""CostCnt"":""Cost""}")
-        Assert.Equal("CT1=300.00 MR1=1000.00", Sets(cost))
+        Assert.Equal("CT1=300.00 MR'1=1000.00", Sets(cost))
         Assert.Contains("yAxisName='Cost' numberPrefix='Rs.'", cost)
         Assert.Equal("", s.Method("MachineWiseTestDashboard", "{""Type"":""X"",""CostCnt"":""Count""}"))
     End Sub
@@ -67,11 +67,11 @@ Public Class DashboardTests
     <Fact>
     Public Sub CategoryWiseCountsTheOrdersOfEachRadiologyType()
         Dim s As New Site
-        s.Machine("CT1", "CT") : s.Machine("CT2", "CT") : s.Machine("MR1", "MR") : s.Machine("AN1", "LAB", "L")
+        s.Machine("CT1", "CT") : s.Machine("CT2", "CT") : s.Machine("MR1", "M'R") : s.Machine("AN1", "LAB", "L")
         s.Orders(2, 0, "CT1") : s.Orders(1, 0, "CT2") : s.Orders(1, 0, "MR1") : s.Orders(5, 0, "AN1")
         s.SignIn()
         Dim xml = s.Method("CategoryWiseTestDashboard", "{""Type"":""D""}")
-        Assert.Equal("CT=3 MR=1", Sets(xml))
+        Assert.Equal("CT=3 M'R=1", Sets(xml))
         Assert.Contains("toolText='" & s.Ho & " CT'", xml)
     End Sub
 
@@ -82,12 +82,12 @@ Public Class DashboardTests
         For i = 1 To 5
             s.Orders(7 - i, 0, "CT1", 100, "D" & i)
         Next
-        s.Orders(1, 0, "CT1", 10000, "D6")
+        s.Orders(1, 0, "CT1", 10000, "D'6")
         s.SignIn()
         Assert.Equal("Dr D1=6 Dr D2=5 Dr D3=4 Dr D4=3 Dr D5=2",
                      Sets(s.Method("Top5RadiologistsDashboard", "{""Type"":""M"",""CostCnt"":""Count""}")))
         Dim cost = s.Method("Top5RadiologistsDashboard", "{""Type"":""M"",""CostCnt"":""Cost""}")
-        Assert.Equal("Dr D6=10000.00 Dr D1=600.00 Dr D2=500.00 Dr D3=400.00 Dr D4=300.00", Sets(cost))
+        Assert.Equal("Dr D'6=10000.00 Dr D1=600.00 Dr D2=500.00 Dr D3=400.00 Dr D4=300.00", Sets(cost))
         Assert.Contains("numberPrefix='Rs.'", cost)
     End Sub
 
@@ -95,12 +95,12 @@ Public Class DashboardTests
     Public Sub TopOrdersPlotsTheLastFivePeriodsWithZeroForNone()
         Dim s As New Site
         s.Machine("CT1", "CT")
-        s.Orders(2, 0, "CT1", 150, , "P1") : s.Orders(1, 14, "CT1", 150, , "P1") : s.Orders(1, 0, "CT1", 700, , "P2")
+        s.Orders(2, 0, "CT1", 150, , "P1") : s.Orders(1, 14, "CT1", 150, , "P1") : s.Orders(1, 0, "CT1", 700, , "P'2")
         s.SignIn()
         Dim count = s.Method("Top5OrdersDashBoard", "{""Type"":""W"",""CostCnt"":""Count""}")
         Assert.Equal(5, Regex.Matches(count, "<category name='\d\d/\d\d' />").Count)
-        Assert.Equal("P1:0 0 1 0 2|P2:0 0 0 0 1", Sets(count))
-        Assert.Equal("P1:0 0 150.00 0 300.00|P2:0 0 0 0 700.00",
+        Assert.Equal("P1:0 0 1 0 2|P'2:0 0 0 0 1", Sets(count))
+        Assert.Equal("P1:0 0 150.00 0 300.00|P'2:0 0 0 0 700.00",
                      Sets(s.Method("Top5OrdersDashBoard", "{""Type"":""W"",""CostCnt"":""Cost""}")))
     End Sub
 
