@@ -66,7 +66,7 @@ Partial Class Radiology_Dashboards
         If Not IsNothing(tbl) AndAlso tbl.Rows.Count > 0 Then
             r = (tbl.Rows.Count)
             ' The paging buttons appear only when the group has more than six charts.
-            If r > 6 Then
+            If r > nColCount Then
                 divButtons.Style.Remove("display")
             Else
                 divButtons.Style.Add("display", "none")
