@@ -394,7 +394,7 @@ Partial Class Radiology_Dashboards
 
         ' The machine-type boxes come after the order summaries. This happens even when the
         ' summary query returns nothing.
-        _sb = DrawTypesDashBoradInRight(_sb)
+        _sb = DrawTypesDashBoardInRight(_sb)
 
         Me.divRightInner.InnerHtml = _sb.ToString
 
@@ -404,7 +404,7 @@ Partial Class Radiology_Dashboards
     ''' Appends one box per radiology machine type to the given builder and returns that same
     ''' builder. Runs one query per machine type on every page load.
     ''' </summary>
-    Private Function DrawTypesDashBoradInRight(ByVal _sb As Text.StringBuilder) As Text.StringBuilder
+    Private Function DrawTypesDashBoardInRight(ByVal _sb As Text.StringBuilder) As Text.StringBuilder
         Dim tbl As DataTable
         Dim tblend As DataTable
         tbl = New RadiologyBLL().GetMachineTypes("R")
